@@ -44,7 +44,6 @@ Namespace Mono.WebKit
         End Function
 
         Public Overrides Function Invoke(msg As IMessage) As IMessage
-            ' The proxy is made in place of the object, so its constructor call is answered with the proxy.
             ' The proxy stands in place of the object, so its constructor call is answered with the proxy.
             If TypeOf msg Is Runtime.Remoting.Activation.IConstructionCallMessage Then
                 Return Runtime.Remoting.Services.EnterpriseServicesHelper.CreateConstructionReturnMessage(msg, GetTransparentProxy())
