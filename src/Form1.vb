@@ -68,10 +68,13 @@ Public Class Form1
         ' "", so the previous list stays.
         If Regex.IsMatch(html, "sk-express.*?dir end", RegexOptions.Singleline Or RegexOptions.IgnoreCase) Then
             Dim TVstr As String = Regex.Match(html, "sk-express.*?dir end", RegexOptions.Singleline Or RegexOptions.IgnoreCase).Value
-            ds.Tables("TV").Rows.Clear()
-            ds.Tables("Movie").Rows.Clear()
-            GetYouku(TVstr)
-            SetToTreeView(ds)
+            ' A second search, e.g. Enter pressed twice, waits here until the first has filled the tree.
+            SyncLock ds
+                ds.Tables("TV").Rows.Clear()
+                ds.Tables("Movie").Rows.Clear()
+                GetYouku(TVstr)
+                SetToTreeView(ds)
+            End SyncLock
         End If
     End Sub
 

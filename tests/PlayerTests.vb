@@ -175,6 +175,13 @@ Public Class PlayerTests
             WaitFor(Function() False, 0.5)
             Assert.Equal("仙剑奇侠传 2005", f.TreeView1.Nodes(0).Text)
         Next
+
+        ' Enter pressed twice starts a second search before the first ends: one list, and no crash.
+        f.TextBox1.Text = "功夫"
+        Raise(f.TextBox1, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+        Raise(f.TextBox1, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+        WaitFor(Function() False, 1)
+        Assert.Equal({"功夫 2004", "功夫熊猫 2008", "功夫少年 2013"}, f.TreeView1.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
         f.Close()
     End Sub
 
