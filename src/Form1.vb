@@ -63,7 +63,7 @@ Public Class Form1
     End Sub
 
     Private Sub SearchKey(Keystr As String)
-        Dim html As String = GetHtml("http://www.soku.com/search_video/q_" & Keystr.Trim)
+        Dim html As String = GetHtml("http://www.soku.com/search_video/q_" & Uri.EscapeDataString(Keystr.Trim))
         ' The old results are cleared only when the results block is found. A failed fetch returns
         ' "", so the previous list stays.
         If Regex.IsMatch(html, "sk-express.*?dir end", RegexOptions.Singleline Or RegexOptions.IgnoreCase) Then
@@ -102,9 +102,9 @@ Public Class Form1
 
             Dim ru As MatchCollection
             If Not u = "" Then
-                ' Group 1 is the link up to the first ?, quote pair, ' or &. Group 2 is the digits
-                ' of the anchor text, which become the episode number.
-                ru = Regex.Matches(u, "(http://.*?(?=\?|""""|'|&)).*?>(\d*)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                ' Group 1 is the link up to the first ?, ", ' or &. Group 2 is the digits of the
+                ' anchor text, which become the episode number.
+                ru = Regex.Matches(u, "(http://.*?(?=\?|""|'|&)).*?>(\d*)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                 For i As Integer = 0 To ru.Count - 1
                     ds.Tables("TV").Rows.Add(MovieName, ru.Item(i).Groups(2).Value, ru.Item(i).Groups(1).Value)
                 Next
@@ -130,9 +130,9 @@ Public Class Form1
             ds.Tables("TVList").Rows.Clear()
             Dim r As String
             For Each m As Match In Regex.Matches(TVList, "setmenu.*?>(.*?)<", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                ' The category name becomes the start of a pattern whose block runs to the next
+                ' The category name, taken literally, starts a pattern whose block runs to the next
                 ' "boxtop" or "end clist".
-                r = m.Groups(1).Value & ".*?(boxtop|end clist)"
+                r = Regex.Escape(m.Groups(1).Value) & ".*?(boxtop|end clist)"
                 If Not Regex.IsMatch(TVList, r, RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then
                     ' If one category's block is missing, the whole method returns before the tree
                     ' is built or any channel plays.
@@ -244,11 +244,15 @@ Public Class Form1
             Dim req As HttpWebRequest = DirectCast(WebRequest.Create(ur), HttpWebRequest)
             req.Timeout = Tout * 1000   '设置超时时间
             req.Method = "GET"
-            Dim res As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
-            Dim r As New StreamReader(res.GetResponseStream(), System.Text.Encoding.GetEncoding(Code))
-            Dim html As String = r.ReadToEnd()
-            res.Close()
-            Return html
+            Using res As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
+                Dim r As New StreamReader(res.GetResponseStream(), System.Text.Encoding.GetEncoding(Code))
+                Dim html As String = r.ReadToEnd()
+                Return html
+            End Using
+        Catch ex As WebException
+            ' An error status comes with a response, which holds its connection until it is closed.
+            If ex.Response IsNot Nothing Then ex.Response.Close()
+            Return ""
         Catch ex As Exception
             Return ""
         End Try
@@ -375,8 +379,8 @@ Public Class Form1
 
     '禁止弹出窗口
     Private Sub WebBrowser1_NewWindow(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles WebBrowser1.NewWindow
-        ' A new window is allowed only while the browser's URL equals adurl exactly.
-        If Not WebBrowser1.Url.ToString = adurl Then
+        ' A new window is allowed only on the advert page, whatever query ShowAD's URL carries.
+        If Not WebBrowser1.Url.GetLeftPart(UriPartial.Path) = adurl Then
             e.Cancel = True
         End If
     End Sub

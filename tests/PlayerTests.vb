@@ -216,12 +216,13 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
-    Sub J10_NewWindowIsRefusedUnlessOnTheAdvertUrlExactly()
+    Sub J10_NewWindowIsRefusedUnlessOnTheAdvertPage()
         Dim f As Form1 = NewForm()
         Dim refused As New List(Of Boolean)
         AddHandler f.WebBrowser1.NewWindow, Sub(s, e) refused.Add(e.Cancel)
+        ' On the channel that plays at start, then on the advert as ShowAD opens it, with a query.
+        Raise(f.WebBrowser1, "OnNewWindow", New ComponentModel.CancelEventArgs)
         f.WebBrowser1.Navigate(Advert & "?1")
-        f.WebBrowser1.Navigate(Advert)
         Assert.Equal({True, False}, refused)
         f.Close()
     End Sub
