@@ -89,9 +89,9 @@ Public Class Form1
             If Regex.IsMatch(m.Value, "base_pub"">(.*?)<", RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then
                 MovieName &= " " & Regex.Match(m.Value, "base_pub"">(.*?)<", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(1).Value
             End If
-            Dim Num As MatchCollection = Regex.Matches(m.Value, "group1.*?<div class=""clear"">", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim episodeGroups As MatchCollection = Regex.Matches(m.Value, "group1.*?<div class=""clear"">", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim u As String = ""
-            For Each n As Match In Num
+            For Each n As Match In episodeGroups
                 ' The first episode group not containing this text is used, and the others are
                 ' ignored.
                 If InStr(n.Value, "迅雷看看") = 0 Then
@@ -100,13 +100,13 @@ Public Class Form1
                 End If
             Next
 
-            Dim ru As MatchCollection
+            Dim episodeLinks As MatchCollection
             If Not u = "" Then
                 ' Group 1 is the link up to the first ?, ", ' or &. Group 2 is the digits of the
                 ' anchor text, which become the episode number.
-                ru = Regex.Matches(u, "(http://.*?(?=\?|""|'|&)).*?>(\d*)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                For i As Integer = 0 To ru.Count - 1
-                    ds.Tables("TV").Rows.Add(MovieName, ru.Item(i).Groups(2).Value, ru.Item(i).Groups(1).Value)
+                episodeLinks = Regex.Matches(u, "(http://.*?(?=\?|""|'|&)).*?>(\d*)</a>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                For i As Integer = 0 To episodeLinks.Count - 1
+                    ds.Tables("TV").Rows.Add(MovieName, episodeLinks.Item(i).Groups(2).Value, episodeLinks.Item(i).Groups(1).Value)
                 Next
             Else
                 ' With no usable episode group the item is treated as a film: the first http link
@@ -148,7 +148,7 @@ Public Class Form1
             Next
 
             TreeView2.Invoke(New EventHandler(Sub() TreeView2.Nodes.Clear()))
-            Dim x1 As String = ""
+            Dim hunanTVID As String = ""
             For Each x As DataRow In ds.Tables("TVList").Rows
                 Dim rNode As TreeNode    '根节点
 
@@ -165,14 +165,14 @@ Public Class Form1
                     n.Tag = v("TVID")
                     ' Remembers the id of this named channel. If it is present, the channel plays
                     ' at start.
-                    If v("Name") = "湖南卫视" Then x1 = v("TVID")
+                    If v("Name") = "湖南卫视" Then hunanTVID = v("TVID")
                     rNode.Nodes.Add(n)
                 Next
 
                 TreeView2.Invoke(New EventHandler(Sub() TreeView2.Nodes.Add(rNode)))
             Next
-            If Not x1 = "" Then
-                Dim c As String = "http://www.videobox.example/box/ds/index.asp?action=play&id=" & x1
+            If Not hunanTVID = "" Then
+                Dim c As String = "http://www.videobox.example/box/ds/index.asp?action=play&id=" & hunanTVID
                 ' Called on this worker thread, so the advert wait in ShowAD blocks only this
                 ' thread.
                 Play2(c)
