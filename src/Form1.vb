@@ -246,8 +246,7 @@ Public Class Form1
             req.Method = "GET"
             Using res As HttpWebResponse = DirectCast(req.GetResponse(), HttpWebResponse)
                 Dim r As New StreamReader(res.GetResponseStream(), System.Text.Encoding.GetEncoding(Code))
-                Dim html As String = r.ReadToEnd()
-                Return html
+                Return r.ReadToEnd()
             End Using
         Catch ex As WebException
             ' An error status comes with a response, which holds its connection until it is closed.
@@ -265,7 +264,6 @@ Public Class Form1
     ''' gives "". The ids are HTML-encoded because they are placed inside attribute values.
     ''' </summary>
     Private Function GetPlayHtml(ByVal Url As String) As String
-        Dim h As String = ""
         If InStr(Url, "youku.com") > 0 Then
             ' The text between "id_" and the next dot, e.g. ".../id_XABC.html" gives "XABC".
             Dim videoid As String = Regex.Match(Url, "id_(.*?)\.", RegexOptions.IgnoreCase).Groups(1).Value
@@ -296,7 +294,7 @@ Public Class Form1
             Dim videoid As String = Regex.Match(Url, "\d+", RegexOptions.IgnoreCase).Value
             Return String.Format(Player_letv, WebUtility.HtmlEncode(videoid))
         End If
-        Return h
+        Return ""
     End Function
 #End Region
 
@@ -354,7 +352,7 @@ Public Class Form1
         If (e.State And TreeNodeStates.Selected) <> 0 Then
             e.Graphics.FillRectangle(Brushes.DodgerBlue, e.Node.Bounds)
             Dim nodeFont As Font = e.Node.NodeFont
-            If nodeFont Is Nothing Then nodeFont = (DirectCast(sender, TreeView)).Font
+            If nodeFont Is Nothing Then nodeFont = DirectCast(sender, TreeView).Font
             e.Graphics.DrawString(e.Node.Text, nodeFont, Brushes.White, Rectangle.Inflate(e.Bounds, 2, 0))
         Else
             e.DrawDefault = True
